@@ -9,12 +9,34 @@ Public Class TORTERIOAdobeRemoteService
     Implements iTORTERIOAdobeRemoteService
 
     Public Shared Sub Main()
+        ' Under Mono, MelraDor connects as soon as it has started this process (WaitForInputIdle does
+        ' not wait there), before WCF can listen. So the port is taken at once, and each connection is
+        ' handed on to the host, which listens on the next port, once the host is open.
+        Dim front As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, CInt(sharedFunctions.getPort))
+        front.Start()
+        Dim address As String = "net.tcp://" & sharedFunctions.getLocalHostAdr & ":" & sharedFunctions.getPort & "/" & sharedFunctions.getServiceName
+        Dim listenUri As New Uri(address.Replace(":" & sharedFunctions.getPort & "/", ":" & (CInt(sharedFunctions.getPort) + 1) & "/"))
         Dim binding As New NetTcpBinding
         binding.Security.Mode = SecurityMode.None
         Dim host As New ServiceHost(GetType(TORTERIOAdobeRemoteService))
-        host.AddServiceEndpoint(GetType(iTORTERIOAdobeRemoteService), binding, "net.tcp://" & sharedFunctions.getLocalHostAdr & ":" & sharedFunctions.getPort & "/" & sharedFunctions.getServiceName)
+        host.AddServiceEndpoint(GetType(iTORTERIOAdobeRemoteService), binding, address, listenUri)
         host.Open()
-        Threading.Thread.Sleep(Threading.Timeout.Infinite)
+        Do
+            Dim client As Net.Sockets.TcpClient = front.AcceptTcpClient()
+            Dim back As New Net.Sockets.TcpClient(listenUri.Host, listenUri.Port)
+            Pipe(client, back)
+            Pipe(back, client)
+        Loop
+    End Sub
+
+    ' Copies one connection into the other until it ends, then closes both.
+    Private Shared Async Sub Pipe(ByVal source As Net.Sockets.TcpClient, ByVal dest As Net.Sockets.TcpClient)
+        Try
+            Await source.GetStream().CopyToAsync(dest.GetStream())
+        Catch
+        End Try
+        source.Close()
+        dest.Close()
     End Sub
 
     ' Without Acrobat there is nothing to set up or release.
