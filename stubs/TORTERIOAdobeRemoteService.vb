@@ -15,7 +15,7 @@ Public Class TORTERIOAdobeRemoteService
         Dim front As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, CInt(sharedFunctions.getPort))
         front.Start()
         Dim address As String = "net.tcp://" & sharedFunctions.getLocalHostAdr & ":" & sharedFunctions.getPort & "/" & sharedFunctions.getServiceName
-        Dim listenUri As New Uri(address.Replace(":" & sharedFunctions.getPort & "/", ":" & (CInt(sharedFunctions.getPort) + 1) & "/"))
+        Dim listenUri As Uri = New UriBuilder(address) With {.Port = CInt(sharedFunctions.getPort) + 1}.Uri
         Dim binding As New NetTcpBinding
         binding.Security.Mode = SecurityMode.None
         Dim host As New ServiceHost(GetType(TORTERIOAdobeRemoteService))
