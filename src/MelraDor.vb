@@ -74,10 +74,12 @@ Public Class MelraDor
         End If
         Try
             If Not pProxy Is Nothing Then
-                ' A failing remote finalize is ignored, so the proxy is still dropped.
+                ' A failing remote finalize is ignored: the channel is aborted, and the proxy is still dropped.
                 Try
                     pProxy.finalizeObj(LogFileLines)
+                    CType(pProxy, ICommunicationObject).Close()
                 Catch
+                    CType(pProxy, ICommunicationObject).Abort()
                 End Try
                 pProxy = Nothing
             End If
@@ -237,7 +239,10 @@ Public Class MelraDor
 
             Try
                 MsgBox(Proxy.HelloWorld("TestStrAN01"))
+                CType(Proxy, ICommunicationObject).Close()
             Catch ex As Exception
+                CType(Proxy, ICommunicationObject).Abort()
+                TORTERIOMessaging.MessageAdd("Connection test failed", "TORTERIO.MelraDor.testAdobeRemoteServer", ex, TORTERIOMessaging.MsgTypes.All, True, Nothing)
             End Try
         End If
 
