@@ -177,11 +177,11 @@ Public Class MelraDor
         End If
 
 
-        For Each procID As Process In acrodistProcesses
+        For Each proc As Process In acrodistProcesses
             ' Only the first acrodist in this process's session is watched. Those in other
             ' sessions are ignored.
-            If procID.SessionId = Process.GetCurrentProcess().SessionId Then
-                acrodistProcess = procID
+            If proc.SessionId = Process.GetCurrentProcess().SessionId Then
+                acrodistProcess = proc
                 Exit For
             End If
         Next
